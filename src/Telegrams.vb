@@ -947,6 +947,10 @@ Module Telegrams
 
 
     Private Async Function MessageHandler() As Task
+        If Public_Var.isExpired = True Then
+            Await isExpired()
+            Exit Function
+        End If
         If RegisterNew = True Then
             Try
                 Dim mCmdMsg As SqlCommand
