@@ -149,16 +149,13 @@ Namespace My
             End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("127.0.0.1")>
-        Public Property TimeServer() As String
+        Public ReadOnly Property TimeServer() As String
             Get
                 Return CType(Me("TimeServer"), String)
             End Get
-            Set
-                Me("TimeServer") = Value
-            End Set
         End Property
     End Class
 End Namespace
