@@ -5,6 +5,7 @@ Module Data_Loader
                 ' Refills dtTelegram_Registered in place; a failed query leaves it unchanged.
                 DataTableCreate("Select * From Telegram_Registered", dtTelegram_Registered)
             Catch ex As Exception
+                Throw
             End Try
 
             Exit Function

@@ -47,13 +47,14 @@ Module Fungsi
         Dim output As String = ""
         Try
 
-            Dim client As New TcpClient(host, 13)
+            Using client As New TcpClient(host, 13)
 
-            Dim stream As New StreamReader(client.GetStream())
-            ' The daytime server sends one line and closes the connection, which ends ReadToEnd.
-            output = stream.ReadToEnd()
+                Dim stream As New StreamReader(client.GetStream())
+                ' The daytime server sends one line and closes the connection, which ends ReadToEnd.
+                output = stream.ReadToEnd()
 
-            stream.Close()
+                stream.Close()
+            End Using
 
             GetHourMinuteSecondFromNISTTime(output)
 
