@@ -26,8 +26,7 @@ Public Module Public_Var
 
     Public Class SQL_Conn
         ''' <summary>
-        ''' A new opened connection on every call, unpooled: callers keep theirs open, and a
-        ''' report may leave its readers open on them.
+        ''' A new opened connection on every call, unpooled: callers keep theirs open.
         ''' </summary>
         Public Shared Function Open() As SqlConnection
             Dim conn As New SqlConnection(New SqlConnectionStringBuilder With {.DataSource = Server, .InitialCatalog = DBName,

@@ -16,6 +16,8 @@ Module Telegrams
     Public RKM_YesNo As New ReplyKeyboardMarkup
     Public IRKM_OtherReport As InlineKeyboardMarkup
     Private uid As String, msg As String, msgid As Integer
+    ' One update is handled at a time, since the handler reads the user and message from the fields above.
+    Private Handling As New Threading.SemaphoreSlim(1)
     Private Nominal As Double
     Private Sumaries As String
     Private OmzetHarian As String
@@ -368,7 +370,8 @@ Module Telegrams
             SalesPerJenis = Tek
 
         Catch ex As Exception
-
+            SalesPerJenis = ""
+            MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try
 
     End Sub
@@ -470,7 +473,8 @@ Module Telegrams
             SalesPerJenis = Tek
 
         Catch ex As Exception
-
+            SalesPerJenis = ""
+            MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try
 
     End Sub
@@ -550,7 +554,8 @@ Module Telegrams
             KasKeluar = Tek
 
         Catch ex As Exception
-
+            KasKeluar = ""
+            MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try
 
     End Sub
@@ -591,6 +596,8 @@ Module Telegrams
                 End If
             Catch ex As Exception
                 Disc = 0
+            Finally
+                If Reader IsNot Nothing Then Reader.Close()
             End Try
 
             Dim mCmdT As New SqlCommand
@@ -619,6 +626,8 @@ Module Telegrams
                 SubHPP = 0
                 SubDiscount = 0
                 Percent = 0
+            Finally
+                If Reader IsNot Nothing Then Reader.Close()
             End Try
             ''=========================================================
             grandTotal += Total - SubDiscount
@@ -706,6 +715,8 @@ Module Telegrams
                 End If
             Catch ex As Exception
                 Disc = 0
+            Finally
+                If Reader IsNot Nothing Then Reader.Close()
             End Try
 
             ''get Detail
@@ -736,6 +747,8 @@ Module Telegrams
                 SubHPP = 0
                 SubDiscount = 0
                 Percent = 0
+            Finally
+                If Reader IsNot Nothing Then Reader.Close()
             End Try
             ''=========================================================
             grandTotal += Total - SubDiscount
@@ -763,7 +776,7 @@ Module Telegrams
             End If
             OmzetBulanan += strTotal & strSubDiscount & strSubHPP & strPercent & vbCrLf
         Next
-        AVG = (AVG / 12)
+        AVG = (AVG / Date.Today.Month)
         ''Summaries
         ''Format
         strSubDiscount = Format$(grandTotal / 1000, "###,##0")
@@ -889,6 +902,7 @@ Module Telegrams
     End Function
 
     Private Async Sub OnMessageReceived(ByVal sender As Object, ByVal e As MessageEventArgs)
+        Await Handling.WaitAsync()
 
         Dim detail As String = e.Message.From.Id.ToString & " " &
                                 e.Message.From.FirstName & " " &
@@ -899,13 +913,19 @@ Module Telegrams
 
         uid = e.Message.From.Id.ToString
         msg = e.Message.Text
+        msgid = e.Message.MessageId
 
         If uid <> Nothing And msg <> Nothing Then
             If e.Message.Type.Equals(MessageType.Text) Then
-                Await MessageHandler()
+                Try
+                    Await MessageHandler()
+                Catch ex As Exception
+                    Logging(Now.ToString & ": " & "ERROR " & ex.Message)
+                End Try
             End If
 
         End If
+        Handling.Release()
     End Sub
 
     Public Async Function sendMessage(ByVal destID As String, ByVal Text As String, ByVal RKM As ReplyKeyboardMarkup) As Task
@@ -928,6 +948,7 @@ Module Telegrams
         End Try
     End Function
     Private Async Sub OnCallbackQuery(ByVal sender As Object, ByVal e As CallbackQueryEventArgs)
+        Await Handling.WaitAsync()
 
         uid = e.CallbackQuery.From.Id.ToString
         msg = e.CallbackQuery.Data.ToString
@@ -941,8 +962,13 @@ Module Telegrams
 
             End Try
 
-            Await MessageHandler()
+            Try
+                Await MessageHandler()
+            Catch ex As Exception
+                Logging(Now.ToString & ": " & "ERROR " & ex.Message)
+            End Try
         End If
+        Handling.Release()
     End Sub
 
 
@@ -985,6 +1011,8 @@ Module Telegrams
             End Try
             RegisterNew = False
         End If
+        ''Only registered users are served
+        If Not dtTelegram_Registered.Rows.Cast(Of DataRow).Any(Function(r) r("Chat_ID").ToString = uid) Then Exit Function
         ''Trx
         If Jurnaling = True Then
             Dim ex As Exception = Nothing

@@ -20,6 +20,11 @@ Public Class BotTests
             "('F1', @p0, 1000, 2000, 0, 0), ('F0', @p1, 1, 5000, 0, 4000)", Today.AddHours(10.5), LastYear.AddHours(9))
         Sql("INSERT INTO ReturJual VALUES (@p0, 1000, 600), (@p1, 700, 500)", Today, LastYear)
         Sql("INSERT INTO Jurnal_Kasir VALUES ('K1', @p0, 'Beli galon air', 18000, 'ADM01'), ('K0', @p1, 'Lama', 900, 'ADM01')", Today, LastYear)
+        ' The users that the tests play, registered; 4001, 7001 and 9001 are not.
+        For Each user In {3001, 5001, 8001, 8002, 8003, 8004, 8005, 8006, 8007}
+            Sql("INSERT INTO Telegram_Registered VALUES (@p0, 'daftar')", user.ToString)
+        Next
+        Data_Loader.RegisteredUser()
     End Sub
 
     Private Shared Function Text(message As JObject) As String
@@ -45,7 +50,7 @@ Public Class BotTests
             Send(7001, "SUMARIES")
             Assert.Contains("Silahkan hubungi" & vbLf & "RenneDor", Text(Reply(7001)))
             Assert.False(RegisterNew)
-            Assert.Equal(0, Sql("SELECT * FROM Telegram_Registered").Rows.Count)
+            Assert.Equal(0, Sql("SELECT * FROM Telegram_Registered WHERE Chat_ID = '7001'").Rows.Count)
         Finally
             Expired = Today.AddYears(1)
         End Try
@@ -57,19 +62,19 @@ Public Class BotTests
         Send(4001, "daftar")
         Assert.Equal("``` Registrasi Sukses```", Text(Reply(4001)))
         WaitFor(Function() CloseMessageBoxes() > 0)
-        WaitFor(Function() dtTelegram_Registered.Rows.Count = 1)
-        Assert.Equal({"4001", "daftar"}, dtTelegram_Registered.Rows(0).ItemArray.Select(Function(v) v.ToString))
+        WaitFor(Function() dtTelegram_Registered.Select("Chat_ID = '4001' AND Msg = 'daftar'").Length = 1)
         Assert.False(RegisterNew)
 
         RegisterNew = True
         Send(4001, "daftar lagi")
         WaitFor(Function() CloseMessageBoxes() > 0)
         WaitFor(Function() Not RegisterNew)
-        Assert.Equal(1, Sql("SELECT * FROM Telegram_Registered").Rows.Count)
+        Assert.Equal(1, Sql("SELECT * FROM Telegram_Registered WHERE Chat_ID = '4001'").Rows.Count)
     End Sub
 
     <Fact>
     Public Sub SummaryCountsReturnsBothDiscountsAndServicesOfTodayOnly()
+        Send(9001, "SUMARIES")
         Send(8001, "SUMARIES")
         Dim report = Text(Reply(8001))
         Assert.Contains(" Total             :    42,000" & vbLf &
@@ -79,6 +84,8 @@ Public Class BotTests
                         " *Jasa             :     2,000" & vbLf &
                         " Laba              :     9,000" & vbLf &
                         " Persentase        :    22.28%", report)
+        ' An unregistered user gets no report.
+        Assert.Empty(Updates(9001))
     End Sub
 
     <Fact>
@@ -96,7 +103,8 @@ Public Class BotTests
         Dim report = Text(Reply(8003))
         Assert.Contains("Tahun " & Today.Year, report)
         Assert.Contains(vbLf & Today.Month.ToString.PadLeft(3) & "          41       9  22.71" & vbLf, report)
-        Assert.EndsWith("             41       9   1.89" & vbLf & "```", report)
+        ' The average percentage is taken over every month of the year so far.
+        Assert.EndsWith("             41       9" & (22.705314 / Today.Month).ToString("0.00").PadLeft(7) & vbLf & "```", report)
     End Sub
 
     <Fact>
@@ -172,6 +180,8 @@ Public Class BotTests
     Public Sub AuthorisationAnswersSetTheirFlagsAndReachTheInbox()
         NoTrx = "TRX-1"
         Otorisasi = True
+        ' An unregistered user's answer is not taken.
+        Send(9001, "YES")
         Press(5001, "YES")
         WaitFor(Function() Not Otorisasi)
         Assert.True(Otorizhed And Not UnOtorizhed)
@@ -180,8 +190,15 @@ Public Class BotTests
         Send(5001, "NO")
         WaitFor(Function() Not OtorisasiStockOpname)
         Assert.True(UnOtorizhedStockOpname And Not OtorizhedStockOpname)
-        WaitFor(Function() Sql("SELECT * FROM Telegram_Inbox").Rows.Count = 2)
-        Assert.Equal({"5001|YES|TRX-1|Pembatalan", "5001|NO|TRX-1|StockOpname"},
+
+        ' An answer too long for the inbox fails to be stored; the bot goes on and takes the next.
+        OtorisasiPiutang = True
+        Send(5001, New String("n"c, 4001))
+        Send(5001, "Y")
+        WaitFor(Function() Not OtorisasiPiutang)
+        Assert.True(OtorizhedPiutang)
+        WaitFor(Function() Sql("SELECT * FROM Telegram_Inbox").Rows.Count = 3)
+        Assert.Equal({"5001|YES|TRX-1|Pembatalan", "5001|Y|TRX-1|Piutang", "5001|NO|TRX-1|StockOpname"},
                      Sql("SELECT * FROM Telegram_Inbox ORDER BY Tipe").Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
     End Sub
 

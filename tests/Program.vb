@@ -68,12 +68,17 @@ Module Program
     Public Function Reply(userId As Integer) As JObject
         Dim found As JObject = Nothing
         WaitFor(Function()
-                    Dim result = JObject.Parse(Http.PostAsync(Api & "/getUpdates", New StringContent(
-                        New JObject From {{"token", Public_Var.TelegramToken}, {"chatId", userId}}.ToString, Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result)("result")
+                    Dim result = Updates(userId)
                     If result.Any() Then found = result(0)("message")
                     Return found IsNot Nothing
                 End Function)
         Return found
+    End Function
+
+    ''' <summary>The messages that the bot has sent the user since the last read.</summary>
+    Public Function Updates(userId As Integer) As JToken
+        Return JObject.Parse(Http.PostAsync(Api & "/getUpdates", New StringContent(
+            New JObject From {{"token", Public_Var.TelegramToken}, {"chatId", userId}}.ToString, Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result)("result")
     End Function
 
     ''' <summary>Closes the message boxes that the program has open, as a user would.</summary>
