@@ -125,7 +125,7 @@ Module Fungsi
     ''' Reads UserSetting.txt. Each key must start its line, because Remove cuts Length characters
     ''' from index 0. The first matching key in the ElseIf order wins.
     ''' </summary>
-    Public Function BriroviaSettingRead()
+    Public Sub BriroviaSettingRead()
         Try
 
             Dim MySetting As String = Application.StartupPath & "\UserSetting.txt"
@@ -187,8 +187,8 @@ Module Fungsi
         Catch ex As Exception
             MsgBox(System.Reflection.MethodBase.GetCurrentMethod().Name & vbCrLf & ex.Message, MsgBoxStyle.Critical)
         End Try
-    End Function
-    Public Function MySettingSave()
+    End Sub
+    Public Sub MySettingSave()
 
 
         My.Settings.Server = Public_Var.Server
@@ -207,8 +207,8 @@ Module Fungsi
         My.Settings.Expired = Public_Var.Expired.ToString
         My.Settings.Save()
 
-    End Function
-    Public Function MySettingRead()
+    End Sub
+    Public Sub MySettingRead()
         Try
 
 
@@ -227,12 +227,12 @@ Module Fungsi
         Catch ex As Exception
             MsgBox(System.Reflection.MethodBase.GetCurrentMethod().Name & vbCrLf & ex.Message, MsgBoxStyle.Critical)
         End Try
-    End Function
+    End Sub
     ''' <summary>
     ''' Unlike BriroviaSettingRead, this overwrites every field found. An exception stops the loop
     ''' silently, keeping the fields assigned before it.
     ''' </summary>
-    Public Function MySettingRead_File()
+    Public Sub MySettingRead_File()
 
         Try
 
@@ -313,8 +313,8 @@ Module Fungsi
         Catch ex As Exception
 
         End Try
-    End Function
-    Public Function MySettingSave_File()
+    End Sub
+    Public Sub MySettingSave_File()
         Try
 
 
@@ -338,8 +338,8 @@ Module Fungsi
         MySettingWrite("RefreshInterval=" & Public_Var.RefreshInterval)
         MySettingWrite("Expired=" & Public_Var.Expired.ToString)
 
-    End Function
-    Public Function MySettingWrite(Text As String)
+    End Sub
+    Public Sub MySettingWrite(Text As String)
         Try
 
             Dim MySetting As String = Application.StartupPath & "\MySetting"
@@ -349,7 +349,7 @@ Module Fungsi
         Catch ex As Exception
 
         End Try
-    End Function
+    End Sub
     Public Function DataTableCreate(ByVal strSQL As String, ByVal dt As DataTable) As DataTable
         Using cmd As New SqlCommand(strSQL, Public_Var.SQL_Conn.Open)
             Using reader = cmd.ExecuteReader

@@ -877,7 +877,7 @@ Module Telegrams
     Private Function FormatInsertTanggal(ByVal Value)
         Return (Format(Value, "yyyy/MM/dd HH:mm:ss"))
     End Function
-    Public Function SEND_Telegram(ByVal SenderUID As String, ByVal Message As String, ByVal RKM As String)
+    Public Sub SEND_Telegram(ByVal SenderUID As String, ByVal Message As String, ByVal RKM As String)
         Dim mCmd As New SqlCommand()
         mCmd.Connection = SQL_Conn.Open
         mCmd.CommandText = "insert Telegram_queue values(@Tanggal,@SenderUID,@Message,@RKM)"
@@ -887,9 +887,9 @@ Module Telegrams
         mCmd.Parameters.AddWithValue("@RKM", If(RKM, ""))
         mCmd.ExecuteNonQuery()
 
-    End Function
+    End Sub
 
-    Public Function INSERT_Inbox(ByVal SenderUID As String, ByVal Message As String, ByVal NoTrx As String, ByVal Tipe As String)
+    Public Sub INSERT_Inbox(ByVal SenderUID As String, ByVal Message As String, ByVal NoTrx As String, ByVal Tipe As String)
         Dim mCmd As New SqlCommand()
         mCmd.Connection = SQL_Conn.Open
         mCmd.CommandText = "insert Telegram_Inbox values(@SenderUID,@Message,@NoTrx,@Tipe)"
@@ -899,7 +899,7 @@ Module Telegrams
         mCmd.Parameters.AddWithValue("@Tipe", If(Tipe, ""))
         mCmd.ExecuteNonQuery()
 
-    End Function
+    End Sub
 
     Private Async Sub OnMessageReceived(ByVal sender As Object, ByVal e As MessageEventArgs)
         Await Handling.WaitAsync()
