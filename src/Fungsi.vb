@@ -11,13 +11,8 @@ Module Fungsi
         ' set return value to the first day of the month
         ' for any date passed in to the method
 
-        ' create a datetime variable set to the passed in date
-        Dim dtFrom As DateTime = dtDate
-
         ' remove all of the days in the month except the first day
-        dtFrom = dtFrom.AddDays(-(dtFrom.Day - 1))
-
-        Return dtFrom
+        Return dtDate.AddDays(-(dtDate.Day - 1))
 
 
     End Function
@@ -42,8 +37,6 @@ Module Fungsi
     ''' </summary>
     Public Function GetNISTTime(host As String) As String
 
-        GetNISTTime = ""
-
         Dim output As String = ""
         Try
 
@@ -57,10 +50,6 @@ Module Fungsi
             End Using
 
             GetHourMinuteSecondFromNISTTime(output)
-
-        Catch e1 As SocketException
-
-            Return e1.Message
 
         Catch e As Exception
 
@@ -114,9 +103,7 @@ Module Fungsi
     ''' </summary>
     Public Sub Kill_Me()
 
-        Dim prs1() As System.Diagnostics.Process
-        prs1 = System.Diagnostics.Process.GetProcessesByName("SP Telegram")
-        For Each p As System.Diagnostics.Process In prs1
+        For Each p As Process In Process.GetProcessesByName("SP Telegram")
             p.Kill()
         Next p
 
@@ -129,7 +116,7 @@ Module Fungsi
         Try
 
             Dim MySetting As String = Application.StartupPath & "\UserSetting.txt"
-            Dim lines As String() = System.IO.File.ReadAllLines(MySetting)
+            Dim lines As String() = File.ReadAllLines(MySetting)
 
             Dim Server As String = "Server="
             Dim Authentication As String = "Authentication="
@@ -171,14 +158,10 @@ Module Fungsi
 
                 ElseIf str_arr.Contains(TelegramUserName) Then
                     str_arr = str_arr.Remove(0, TelegramUserName.Length)
-                    If Public_Var.TelegramUserName = "" Then
-                        If Public_Var.TelegramUserName = "" Then Public_Var.TelegramUserName = str_arr
-                    End If
+                    If Public_Var.TelegramUserName = "" Then Public_Var.TelegramUserName = str_arr
                 ElseIf str_arr.Contains(TelegramToken) Then
                     str_arr = str_arr.Remove(0, TelegramToken.Length)
-                    If Public_Var.TelegramToken = "" Then
-                        If Public_Var.TelegramToken = "" Then Public_Var.TelegramToken = str_arr
-                    End If
+                    If Public_Var.TelegramToken = "" Then Public_Var.TelegramToken = str_arr
                 End If
             Next
 
@@ -238,7 +221,7 @@ Module Fungsi
 
 
             Dim MySetting As String = Application.StartupPath & "\MySetting"
-            Dim lines As String() = System.IO.File.ReadAllLines(MySetting)
+            Dim lines As String() = File.ReadAllLines(MySetting)
 
 
             Dim Server As String = "Server="
@@ -321,7 +304,7 @@ Module Fungsi
             Dim MySetting As String = Application.StartupPath & "\MySetting"
             ' The delete is needed because MySettingWrite appends. If it fails, the new lines
             ' follow the old ones, and MySettingRead_File keeps the last occurrence of each key.
-            System.IO.File.Delete(MySetting)
+            File.Delete(MySetting)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try

@@ -59,8 +59,7 @@ Module Telegrams
     Public Sub InitBot()
         Try
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-            Dim token = Public_Var.TelegramToken
-            BOT = New TelegramBotClient(token)
+            BOT = New TelegramBotClient(Public_Var.TelegramToken)
 
             AddHandler BOT.OnUpdate, AddressOf OnUpdate
             AddHandler BOT.OnMessage, AddressOf OnMessageReceived
@@ -72,14 +71,14 @@ Module Telegrams
 
             If BOT.IsReceiving = False Then
                 BOT.StartReceiving()
-            ElseIf BOT.IsReceiving = True Then
+            Else
                 Logging(Now.ToString & ": " & "Bot StartReceiving")
             End If
 
             Logging(Now.ToString & ": " & "Bot Started")
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
-            Logging(Now.ToString & ": " & ex.Message.ToString)
+            Logging(Now.ToString & ": " & ex.Message)
         End Try
 
         If Public_Var.Naper = "RenneDor" Then
@@ -169,7 +168,7 @@ Module Telegrams
         Try
             Dim Reader As SqlDataReader
             Dim Total, Subtotal, SubDiscount, SubHPP, Retur, Jasa, HPPRetur As Double
-            Dim percent, Percent2, Laba, LabaTanpaJasa As Double
+            Dim Percent, Percent2, Laba, LabaTanpaJasa As Double
             Dim strTotal, strSubtotal, strSubDiscount, strRetur, strJasa, strLaba, strLabaTanpaJasa, strPercent, strPercent2 As String
 
 
@@ -278,7 +277,7 @@ Module Telegrams
         Dim mCmd As SqlCommand
         Dim mDA As SqlDataAdapter
         Dim mDS As New DataSet
-        Dim mDT As New DataTable
+        Dim mDT As DataTable
         Dim SubtotalGrandTotal As Double = 0
         Dim Tek As String
         Try
@@ -292,7 +291,6 @@ Module Telegrams
                                 "Order By Subtotal DESC"
 
             mDA = New SqlDataAdapter(mCmd)
-            mDS.Clear()
             mDA.Fill(mDS, "MDT_")
             mDT = mDS.Tables("MDT_")
 
@@ -380,7 +378,7 @@ Module Telegrams
         Dim mCmd As SqlCommand
         Dim mDA As SqlDataAdapter
         Dim mDS As New DataSet
-        Dim mDT As New DataTable
+        Dim mDT As DataTable
         Dim SubtotalGrandTotal As Double = 0
         Dim Tek As String
         Try
@@ -394,7 +392,6 @@ Module Telegrams
                                 "Order By Subtotal DESC"
 
             mDA = New SqlDataAdapter(mCmd)
-            mDS.Clear()
             mDA.Fill(mDS, "MDT_")
             mDT = mDS.Tables("MDT_")
 
@@ -483,7 +480,7 @@ Module Telegrams
         Dim mCmd As SqlCommand
         Dim mDA As SqlDataAdapter
         Dim mDS As New DataSet
-        Dim mDT As New DataTable
+        Dim mDT As DataTable
         Dim SubtotalGrandTotal As Double = 0
         Dim Tek As String
         Try
@@ -495,7 +492,6 @@ Module Telegrams
                                "Order By No_Trx"
 
             mDA = New SqlDataAdapter(mCmd)
-            mDS.Clear()
             mDA.Fill(mDS, "MDT_")
             mDT = mDS.Tables("MDT_")
 
@@ -601,7 +597,6 @@ Module Telegrams
             End Try
 
             Dim mCmdT As New SqlCommand
-            tglTrx = DateAdd(DateInterval.Day, i - 1, GetFirstDayOfMonth(Date.Today.Date))
             With mCmdT
                 .Connection = SQL_Conn.Open ''get sales and sub laba seluruh
                 .CommandText = "Select SUM(SubTotal),SUM(SubHPP),SUM(SubDiscount) FROM Jual_Head_Detail " &
@@ -721,8 +716,6 @@ Module Telegrams
 
             ''get Detail
             Dim mCmdT As New SqlCommand
-            tglAwal = GetFirstDayOfMonth(CDate(tahun & "-" & CStr(i) & "-1"))
-            tglAkhir = GetLastDayOfMonth(CDate(tahun & "-" & CStr(i) & "-1"))
             With mCmdT
                 .Connection = SQL_Conn.Open
                 .CommandText = "Select SUM(SubTotal),SUM(SubHPP),SUM(SubDiscount) FROM Jual_Head_Detail " &
@@ -802,13 +795,13 @@ Module Telegrams
     End Sub
     Public Sub GET_INS_NUM()
 
-        Dim cMdl, NewINV As Integer
+        Dim cMdl As Integer
         Dim mCmd As New SqlCommand("SELECT MAX([No_Trx]) AS MaxID FROM Jurnal_Head " &
                                   "WHERE No_Trx  LIKE '%" & Public_Var.TerminalID &
                                    Format$(Date.Today.Date, "yyMMdd") & "%'", SQL_Conn.Open)
         Dim klm As Object
         klm = mCmd.ExecuteScalar
-        If klm Is System.DBNull.Value Then
+        If klm Is DBNull.Value Then
             cMdl = 1001
         Else
             strID = klm
@@ -904,13 +897,6 @@ Module Telegrams
     Private Async Sub OnMessageReceived(ByVal sender As Object, ByVal e As MessageEventArgs)
         Await Handling.WaitAsync()
 
-        Dim detail As String = e.Message.From.Id.ToString & " " &
-                                e.Message.From.FirstName & " " &
-                                e.Message.From.Id & " " &
-                                e.Message.From.IsBot & " " &
-                                e.Message.From.LastName & " " &
-                                e.Message.From.Username
-
         uid = e.Message.From.Id.ToString
         msg = e.Message.Text
         msgid = e.Message.MessageId
@@ -953,7 +939,6 @@ Module Telegrams
         uid = e.CallbackQuery.From.Id.ToString
         msg = e.CallbackQuery.Data.ToString
         msgid = e.CallbackQuery.Message.MessageId
-        Dim InlineMessageID As Integer = e.CallbackQuery.InlineMessageId
 
         If uid <> Nothing And msg <> Nothing Then
             Try
@@ -1030,7 +1015,7 @@ Module Telegrams
             End Try
 
             If sukses = False Then
-                Await sendMessage(uid, "Error :" & ex.Message.ToString & "(" & msg & ")", Telegrams.RKM_Default)
+                Await sendMessage(uid, "Error :" & ex.Message & "(" & msg & ")", Telegrams.RKM_Default)
             Else
                 Await sendMessage(uid, "Deposit Sebesar " & Format(Nominal, "###,##0") & " Sukses", Telegrams.RKM_Default)
             End If

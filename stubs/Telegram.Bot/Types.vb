@@ -42,7 +42,6 @@ Namespace Telegram.Bot.Types
         Public Property Id As String
         Public Property From As User
         Public Property Message As Message
-        Public Property InlineMessageId As String
         Public Property Data As String
     End Class
 
