@@ -115,8 +115,8 @@ Module Fungsi
     Public Sub BriroviaSettingRead()
         Try
 
-            Dim MySetting As String = Application.StartupPath & "\UserSetting.txt"
-            Dim lines As String() = File.ReadAllLines(MySetting)
+            Dim UserSetting As String = Application.StartupPath & "\UserSetting.txt"
+            Dim lines As String() = File.ReadAllLines(UserSetting)
 
             Dim Server As String = "Server="
             Dim Authentication As String = "Authentication="
@@ -128,40 +128,40 @@ Module Fungsi
             Dim TelegramUserName As String = "TelegramUserName="
             Dim TelegramToken As String = "TelegramToken="
 
-            Dim str_arr As String
-            For Each str_arr In lines
+            Dim line As String
+            For Each line In lines
 
 
-                If str_arr.Contains(Server) Then
-                    str_arr = str_arr.Remove(0, Server.Length)
+                If line.Contains(Server) Then
+                    line = line.Remove(0, Server.Length)
                     ' Values already loaded are kept, so this file only fills empty fields.
                     ' TerminalID is the only one always overwritten, so its last line wins.
-                    If Public_Var.Server = "" Then Public_Var.Server = str_arr
-                ElseIf str_arr.Contains(Authentication) Then
-                    str_arr = str_arr.Remove(0, Authentication.Length)
-                    If Public_Var.Authentication = "" Then Public_Var.Authentication = str_arr
-                ElseIf str_arr.Contains(UserID) Then
-                    str_arr = str_arr.Remove(0, UserID.Length)
-                    If Public_Var.UserID = "" Then Public_Var.UserID = str_arr
-                ElseIf str_arr.Contains(Password) Then
-                    str_arr = str_arr.Remove(0, Password.Length)
-                    If Public_Var.Password = "" Then Public_Var.Password = str_arr
-                ElseIf str_arr.Contains(DBName) Then
-                    str_arr = str_arr.Remove(0, DBName.Length)
-                    If Public_Var.DBName = "" Then Public_Var.DBName = str_arr
-                ElseIf str_arr.Contains(Naper) Then
-                    str_arr = str_arr.Remove(0, Naper.Length)
-                    If Public_Var.Naper = "" Then Public_Var.Naper = str_arr
-                ElseIf str_arr.Contains(TerminalID) Then
-                    str_arr = str_arr.Remove(0, TerminalID.Length)
-                    Public_Var.TerminalID = str_arr
+                    If Public_Var.Server = "" Then Public_Var.Server = line
+                ElseIf line.Contains(Authentication) Then
+                    line = line.Remove(0, Authentication.Length)
+                    If Public_Var.Authentication = "" Then Public_Var.Authentication = line
+                ElseIf line.Contains(UserID) Then
+                    line = line.Remove(0, UserID.Length)
+                    If Public_Var.UserID = "" Then Public_Var.UserID = line
+                ElseIf line.Contains(Password) Then
+                    line = line.Remove(0, Password.Length)
+                    If Public_Var.Password = "" Then Public_Var.Password = line
+                ElseIf line.Contains(DBName) Then
+                    line = line.Remove(0, DBName.Length)
+                    If Public_Var.DBName = "" Then Public_Var.DBName = line
+                ElseIf line.Contains(Naper) Then
+                    line = line.Remove(0, Naper.Length)
+                    If Public_Var.Naper = "" Then Public_Var.Naper = line
+                ElseIf line.Contains(TerminalID) Then
+                    line = line.Remove(0, TerminalID.Length)
+                    Public_Var.TerminalID = line
 
-                ElseIf str_arr.Contains(TelegramUserName) Then
-                    str_arr = str_arr.Remove(0, TelegramUserName.Length)
-                    If Public_Var.TelegramUserName = "" Then Public_Var.TelegramUserName = str_arr
-                ElseIf str_arr.Contains(TelegramToken) Then
-                    str_arr = str_arr.Remove(0, TelegramToken.Length)
-                    If Public_Var.TelegramToken = "" Then Public_Var.TelegramToken = str_arr
+                ElseIf line.Contains(TelegramUserName) Then
+                    line = line.Remove(0, TelegramUserName.Length)
+                    If Public_Var.TelegramUserName = "" Then Public_Var.TelegramUserName = line
+                ElseIf line.Contains(TelegramToken) Then
+                    line = line.Remove(0, TelegramToken.Length)
+                    If Public_Var.TelegramToken = "" Then Public_Var.TelegramToken = line
                 End If
             Next
 
@@ -237,57 +237,57 @@ Module Fungsi
             Dim Expired As String = "Expired="
 
 
-            Dim str_arr As String
-            For Each str_arr In lines
+            Dim line As String
+            For Each line In lines
 
 
-                If str_arr.Contains(Server) Then
-                    str_arr = str_arr.Remove(0, Server.Length)
-                    Public_Var.Server = str_arr
-                ElseIf str_arr.Contains(Authentication) Then
-                    str_arr = str_arr.Remove(0, Authentication.Length)
-                    Public_Var.Authentication = str_arr
-                ElseIf str_arr.Contains(UserID) Then
-                    str_arr = str_arr.Remove(0, UserID.Length)
-                    Public_Var.UserID = str_arr
-                ElseIf str_arr.Contains(Password) Then
-                    str_arr = str_arr.Remove(0, Password.Length)
-                    Public_Var.Password = str_arr
-                ElseIf str_arr.Contains(DBName) Then
-                    str_arr = str_arr.Remove(0, DBName.Length)
-                    Public_Var.DBName = str_arr
-                ElseIf str_arr.Contains(Naper) Then
-                    str_arr = str_arr.Remove(0, Naper.Length)
-                    Public_Var.Naper = str_arr
-                ElseIf str_arr.Contains(TerminalID) Then
-                    str_arr = str_arr.Remove(0, TerminalID.Length)
-                    Public_Var.TerminalID = str_arr
+                If line.Contains(Server) Then
+                    line = line.Remove(0, Server.Length)
+                    Public_Var.Server = line
+                ElseIf line.Contains(Authentication) Then
+                    line = line.Remove(0, Authentication.Length)
+                    Public_Var.Authentication = line
+                ElseIf line.Contains(UserID) Then
+                    line = line.Remove(0, UserID.Length)
+                    Public_Var.UserID = line
+                ElseIf line.Contains(Password) Then
+                    line = line.Remove(0, Password.Length)
+                    Public_Var.Password = line
+                ElseIf line.Contains(DBName) Then
+                    line = line.Remove(0, DBName.Length)
+                    Public_Var.DBName = line
+                ElseIf line.Contains(Naper) Then
+                    line = line.Remove(0, Naper.Length)
+                    Public_Var.Naper = line
+                ElseIf line.Contains(TerminalID) Then
+                    line = line.Remove(0, TerminalID.Length)
+                    Public_Var.TerminalID = line
 
-                ElseIf str_arr.Contains(TelegramUserName) Then
-                    str_arr = str_arr.Remove(0, TelegramUserName.Length)
-                    Public_Var.TelegramUserName = str_arr
-                ElseIf str_arr.Contains(TelegramToken) Then
-                    str_arr = str_arr.Remove(0, TelegramToken.Length)
-                    Public_Var.TelegramToken = str_arr
-                ElseIf str_arr.Contains(RefreshInterval) Then
-                    str_arr = str_arr.Remove(0, RefreshInterval.Length)
+                ElseIf line.Contains(TelegramUserName) Then
+                    line = line.Remove(0, TelegramUserName.Length)
+                    Public_Var.TelegramUserName = line
+                ElseIf line.Contains(TelegramToken) Then
+                    line = line.Remove(0, TelegramToken.Length)
+                    Public_Var.TelegramToken = line
+                ElseIf line.Contains(RefreshInterval) Then
+                    line = line.Remove(0, RefreshInterval.Length)
                     ' An empty interval falls back to 1.
-                    If str_arr = "" Then
+                    If line = "" Then
                         Public_Var.RefreshInterval = 1
                     Else
-                        Public_Var.RefreshInterval = str_arr
+                        Public_Var.RefreshInterval = line
                     End If
                 Else
-                    If str_arr.Contains(Expired) Then
-                        str_arr = str_arr.Remove(0, Expired.Length)
+                    If line.Contains(Expired) Then
+                        line = line.Remove(0, Expired.Length)
 
-                        If str_arr = "" Then
+                        If line = "" Then
                             ' An empty Expired falls back to today at midnight.
                             Public_Var.Expired = Date.Today.Date
                         Else
                             ' Parsing uses the current culture, which matches how
                             ' MySettingSave_File wrote the value.
-                            Public_Var.Expired = Convert.ToDateTime(str_arr)
+                            Public_Var.Expired = Convert.ToDateTime(line)
                         End If
                     End If
                 End If

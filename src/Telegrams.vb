@@ -795,24 +795,24 @@ Module Telegrams
     End Sub
     Public Sub GET_INS_NUM()
 
-        Dim cMdl As Integer
+        Dim counter As Integer
         Dim mCmd As New SqlCommand("SELECT MAX([No_Trx]) AS MaxID FROM Jurnal_Head " &
                                   "WHERE No_Trx  LIKE '%" & Public_Var.TerminalID &
                                    Format$(Date.Today.Date, "yyMMdd") & "%'", SQL_Conn.Open)
-        Dim klm As Object
-        klm = mCmd.ExecuteScalar
-        If klm Is DBNull.Value Then
-            cMdl = 1001
+        Dim maxID As Object
+        maxID = mCmd.ExecuteScalar
+        If maxID Is DBNull.Value Then
+            counter = 1001
         Else
-            strID = klm
-            cMdl = strID.Remove(0, 8)
-            cMdl += 1
+            strID = maxID
+            counter = strID.Remove(0, 8)
+            counter += 1
         End If
 
-        strID = Public_Var.TerminalID & Format$(Date.Today.Date, "yyMMdd") & cMdl.ToString
+        strID = Public_Var.TerminalID & Format$(Date.Today.Date, "yyMMdd") & counter.ToString
 
-        Dim AMDT_ As New SqlCommand
-        With AMDT_
+        Dim mCmdInsert As New SqlCommand
+        With mCmdInsert
             .Connection = SQL_Conn.Open
             .CommandText = "Insert Into Jurnal_Head (No_Trx,Tanggal,Jenis_Trx,Nominal) " &
                                                     "VALUES(@No_Trx,@Tgl,@Jenis,@Nominal)"
@@ -978,8 +978,8 @@ Module Telegrams
                 Else
                     ''Simpan message ke database
 
-                    Dim AMDT_ As New SqlCommand
-                    With AMDT_
+                    Dim mCmdInsert As New SqlCommand
+                    With mCmdInsert
                         .Connection = SQL_Conn.Open
                         .CommandText = "INSERT INTO Telegram_Registered VALUES(@Chat_ID,@Msg)"
                         .Parameters.AddWithValue("@Chat_ID", uid)
